@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="InfertilitySemenanalysis.aspx.vb" Inherits="EMR_InfertilitySemenanalysis" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="InfertilitySemenanalysis.aspx.vb" Inherits="EMR_InfertilitySemenanalysis" %>
 
 <!DOCTYPE HTML>
 
