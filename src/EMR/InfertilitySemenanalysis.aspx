@@ -9,6 +9,8 @@
 <link href="../css/EMRStyle.css" rel="stylesheet" type="text/css" />
     <link href="../jqueryui/css/cupertino/jquery-ui-1.10.0.custom.css" rel="stylesheet" type="text/css" />
     <link href="../CSS/jquery.datetimepicker.css" rel="stylesheet" type="text/css" />
+    <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
+    <script src="../node_modules/jquery-datetimepicker/build/jquery.datetimepicker.full.min.js" type="text/javascript"></script>
 <script type="text/javascript">
 
     $(document).ready(function () {
@@ -41,6 +43,34 @@
             return true;
         }
         return false;
+    }
+
+    function isNumber(evt) {
+        var charCode = (evt.which) ? evt.which : evt.keyCode
+        return (charCode >= 48 && charCode <= 57) || IsExcludedKey(evt);
+    }
+
+    function resetpage() {
+        $(function () {
+            $("input[id$='txtfootdate']").datetimepicker({ timepicker: false, format: 'd/m/Y' });
+            $("#selmorphology").off("change", resetpage).on("change", resetpage);
+            $("#txtmorphoabnormal").toggle($("#selmorphology").val() == "Abnormal");
+        });
+    }
+
+    function ShowError(title, text) {
+        $("#divErrorMessage").text(text);
+        ErrorMessage();
+    }
+
+    function ShowSuccess() {
+        SaveMessage();
+    }
+
+    function NextPage() {
+        if (window.parent != window && typeof window.parent.NextPage == "function") {
+            window.parent.NextPage();
+        }
     }
 
     function SaveMessage() {
