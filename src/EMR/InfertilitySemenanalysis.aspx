@@ -133,7 +133,6 @@
  
     <form id="infertilitysemen" runat="server">
          <input type="hidden" id="hdnchanged" runat="server" />
-              <input type="hidden" id="hdnnew" runat="server" value="Y" />
         <input type="hidden" id="hdnopnkey" runat="server" />
     <div>
     
@@ -162,6 +161,7 @@
                 <asp:AsyncPostBackTrigger ControlID="btSave" EventName="Click" />
             </Triggers>
             <ContentTemplate>
+              <input type="hidden" id="hdnnew" runat="server" value="Y" />
        <div id="SummaryDiv" style="width: 100%; padding: 0px !important;box-sizing:border-box">
         <table class="HundredPerW"  style="width:100%;">
                 <tr >

@@ -339,7 +339,7 @@ Public Class EMR_InfertilitySemenanalysis
                     dr("ISC_RBC") = CType(newfooter1.FindControl("txtfooterrbc"), HtmlInputText).Value
                     dr("ISN_NORMAL") = CType(newfooter1.FindControl("txtfooternormal"), HtmlInputText).Value
                     dr("ISN_ABNORMAL") = CType(newfooter1.FindControl("txtfooterabnormal"), HtmlInputText).Value
-                    If temp.Select("ISD_DATE='" & CType(newfooter1.FindControl("hdnfooterdate"), HtmlInputHidden).Value & "'").Count = 0 Then
+                    If dr.RowState = DataRowState.Detached Then
                         temp.Rows.Add(dr)
                     End If
                     newfooter1 = Nothing
@@ -416,7 +416,6 @@ Public Class EMR_InfertilitySemenanalysis
                         Else
                             dr("Removed") = CType(row.FindControl("hidRemoved"), HtmlInputHidden).Value
                         End If
-                        dr("ISN_SLNO") = CType(row.FindControl("hdnslno"), HtmlInputHidden).Value
                         ToBind = dr("ISN_SLNO")
                         temp.Rows.Add(dr)
                     End If
