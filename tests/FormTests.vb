@@ -138,13 +138,15 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub SaveWithABadVisitDateIsLoggedAndSavesNothing()
+    Public Sub SaveWithABadVisitDateShowsAnErrorLogsItAndSavesNothing()
         Dim ptNo = FormClient.NewPatient("F", "Asha Menon")
         Dim form As New FormClient
         form.Open(FormClient.FormUrl(ptNo, "2026-12-15"))
         form.Fields("txthusname") = "Ravi"
         form.AddRow("01/12/2026", "2.0")
-        Assert.DoesNotContain("ShowSuccess()", form.Click("btSave"))
+        Dim reply = form.Click("btSave")
+        Assert.DoesNotContain("ShowSuccess()", reply)
+        Assert.Contains("ShowError('Error','Failed to save data.')", reply)
         Assert.Equal(0L, Saved("SELECT count(*) FROM opconsult WHERE pt_no = @p0", ptNo))
         Dim log = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "../../../../src/App_Data/ErrorLog.txt"))
         Assert.Contains("Invalid Visit Date Exception Path : /EMR/InfertilitySemenanalysis.aspx?pt_no=" & ptNo, log)

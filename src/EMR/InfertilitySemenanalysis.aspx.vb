@@ -251,6 +251,7 @@ Public Class EMR_InfertilitySemenanalysis
 
         Catch ex As Exception
             gen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to save data.');resetpage();")
             Return False
         End Try
     End Function
