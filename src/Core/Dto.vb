@@ -1,11 +1,7 @@
 Namespace Cylaza.Mediware.CAS.Core
 
-    Public Class DTO
-        Public Property UserCode As String
-    End Class
-
     Public Class OpConsultDto
-        Inherits DTO
+        Public Property UserCode As String
         Public Property OpnKey As Integer
         Public Property PatientNo As String
         Public Property VisitSlNo As String

@@ -221,7 +221,7 @@ Public Class EMR_InfertilitySemenanalysis
                 dtoOPConsult.DoctorCode = Request("DoCode")
                 dtoOPConsult = objOpConsult.GetOpConsultation(Request("VisitNo"), Request("pt_no"), Request("DoCode"), "N")
                 dtoOPConsult.PatientNo = Request("pt_no")
-                CType(dtoOPConsult, Cylaza.Mediware.CAS.Core.DTO).UserCode = Session("UserCode")
+                dtoOPConsult.UserCode = Session("UserCode")
                 dtoOPConsult.VisitSlNo = Request("VisitNo")
                 dtoOPConsult.DoctorCode = Request("DoCode")
                 dtoOPConsult.VisitDate = VisitDate
@@ -260,8 +260,6 @@ Public Class EMR_InfertilitySemenanalysis
         Dim dr As DataRow
         Dim ToBind As Integer = 0
         Dim MaxSlNo As Integer = 0
-        Dim footervol As Double = 0
-        Dim footerABnormal As Double = 0
         Dim gen As New GenFunction
         temp.Columns.Add("ISN_SLNO")
         temp.Columns.Add("ISD_DATE")
@@ -287,15 +285,15 @@ Public Class EMR_InfertilitySemenanalysis
                     RunScript("resetpage();")
                 Else
                     newFooter = Nothing
-                    Dim visitdate As Date
+                    Dim semendate As Date
                     Dim footerdate As Date
                     temp.Clear()
                     For Each row As RepeaterItem In rptranalysis.Items
                         dr = temp.NewRow
                         MaxSlNo = MaxSlNo + 1
                         dr("ISN_SLNO") = MaxSlNo
-                        gen.ConvertToDate(CType(row.FindControl("hdndate"), HtmlInputHidden).Value, visitdate, "dd/MM/yyyy")
-                        dr("ISD_DATE") = visitdate
+                        gen.ConvertToDate(CType(row.FindControl("hdndate"), HtmlInputHidden).Value, semendate, "dd/MM/yyyy")
+                        dr("ISD_DATE") = semendate
                         dr("ISC_VOLUME") = CType(row.FindControl("hdnvolume"), HtmlInputHidden).Value
                         dr("ISC_VISCOSITY") = CType(row.FindControl("hdnvisosity"), HtmlInputHidden).Value
                         dr("ISC_TOTSPERMCNT") = CType(row.FindControl("hdntotalspermcnt"), HtmlInputHidden).Value
@@ -396,9 +394,9 @@ Public Class EMR_InfertilitySemenanalysis
                         dr = temp.NewRow
                         MaxSlNo = MaxSlNo + 1
                         dr("ISN_SLNO") = MaxSlNo
-                        Dim visitdate As Date
-                        gen.ConvertToDate(CType(row.FindControl("hdndate"), HtmlInputHidden).Value, visitdate, "dd/MM/yyyy")
-                        dr("ISD_DATE") = visitdate
+                        Dim semendate As Date
+                        gen.ConvertToDate(CType(row.FindControl("hdndate"), HtmlInputHidden).Value, semendate, "dd/MM/yyyy")
+                        dr("ISD_DATE") = semendate
                         dr("ISC_VOLUME") = CType(row.FindControl("hdnvolume"), HtmlInputHidden).Value
                         dr("ISC_VISCOSITY") = CType(row.FindControl("hdnvisosity"), HtmlInputHidden).Value
                         dr("ISC_TOTSPERMCNT") = CType(row.FindControl("hdntotalspermcnt"), HtmlInputHidden).Value
